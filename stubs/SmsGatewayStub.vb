@@ -10,8 +10,10 @@ Imports Microsoft.Extensions.Logging
 
 Public Class SmsGatewayStub
     Private Shared ReadOnly Record As New Object()
+    Private Shared Recorded As Integer ' lines in the record file
 
     Public Shared Function Run(certificate As X509Certificate2, token As String, file As String) As Task
+        Recorded = If(IO.File.Exists(file), IO.File.ReadAllLines(file).Length, 0)
         Dim builder = WebApplication.CreateBuilder()
         builder.Logging.ClearProviders()
         builder.WebHost.ConfigureKestrel(Sub(k) k.Listen(IPAddress.Loopback, 443, Sub(o) o.UseHttps(certificate)))
@@ -30,7 +32,8 @@ Public Class SmsGatewayStub
         If sent Then
             SyncLock Record
                 IO.File.AppendAllText(file, $"{id}{vbTab}{phone}{vbTab}{text}{vbLf}")
-                line = IO.File.ReadAllLines(file).Length
+                Recorded += 1
+                line = Recorded
             End SyncLock
         End If
         Dim fields As (String, Object)() = {
