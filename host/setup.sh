@@ -14,7 +14,10 @@ if [ ! -f stubs/data/cert.pfx ]; then
   openssl pkcs12 -export -passout pass: -inkey stubs/data/key.pem -in stubs/data/cert.pem -out stubs/data/cert.pfx
 fi
 trusted=/usr/local/share/ca-certificates/wsgt3ch-stubs.crt
-cmp -s stubs/data/cert.pem $trusted || { cp stubs/data/cert.pem $trusted; update-ca-certificates >/dev/null 2>&1; }
+if ! cmp -s stubs/data/cert.pem $trusted; then # Mono keeps an older certificate of the same name unless it is removed first
+  rm -f $trusted; update-ca-certificates >/dev/null 2>&1
+  cp stubs/data/cert.pem $trusted; update-ca-certificates >/dev/null 2>&1
+fi
 dotnet build -v q src && dotnet build -v q stubs
 pids=()
 trap 'kill "${pids[@]}" 2>/dev/null; wait' EXIT
