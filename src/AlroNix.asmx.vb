@@ -15,9 +15,9 @@ Public Class AlroNix
     Inherits System.Web.Services.WebService
     Private Cliente As HttpClient
     Private sUriCte As String = "https://sms.example/api/v2/sms/send?"
-    Private sToken As String = "<sms-api-token>"
-    Private sPassOK = "<sms-service-password>"
-    Private gsConexion As String = "Data Source=db.example;Initial Catalog=SmsGateway;Persist Security Info=True;User ID=sms_login;Password=<db-password>"
+    Private sToken As String = System.Configuration.ConfigurationManager.AppSettings("SmsToken")
+    Private sPassOK = System.Configuration.ConfigurationManager.AppSettings("SmsPassword")
+    Private gsConexion As String = System.Configuration.ConfigurationManager.ConnectionStrings("SmsGateway").ConnectionString
 
     <WebMethod()> _
     Public Function SendSMS(ByVal sUser As String, ByVal sPassword As String, ByVal sTelefono As String, ByVal sMensaje As String) As String
@@ -187,7 +187,7 @@ Public Class AlroNix
 
         iRes = "0"
 
-        Dim sPassword As String = "<sms-service-password>"
+        Dim sPassword As String = System.Configuration.ConfigurationManager.AppSettings("SmsPassword")
 
         If sPassOK <> sPassword Then
             iRes = "2"
@@ -331,7 +331,7 @@ Public Class AlroNix
     Function EnviarMail(ByVal sDestinatario As String, ByVal sCorreoEnvio As String, ByVal sSubject As String, ByVal sMensaje As String) As String
         Dim sCorreoTSEL = sDestinatario
         Dim correoEmisor As String = "avisos@mailer.example"
-        Dim correoClave As String = "<smtp-password>"
+        Dim correoClave As String = System.Configuration.ConfigurationManager.AppSettings("SmtpPassword")
         Dim NombreEmail As String = sCorreoEnvio
         Dim asunto As String = sSubject
         Dim mensaje As String = sMensaje
