@@ -32,8 +32,7 @@ Public Class AlroNix
 
         Conexion = New SqlConnection(sConexion)
 
-        sMensaje = sMensaje.Replace(" ", "+")
-        Dim sCadena As String = sUriCte & "auth=" & sToken & "&phone=" & sTelefono & "&msg=" & sMensaje & "&id=Avisos"
+        Dim sCadena As String = sUriCte & "auth=" & sToken & "&phone=" & WebUtility.UrlEncode(sTelefono) & "&msg=" & WebUtility.UrlEncode(sMensaje) & "&id=Avisos"
         Dim sReturn As String
         If sUser = "" Or sPassword = "" Then
             sReturn = "1"
@@ -76,7 +75,7 @@ Public Class AlroNix
                 Try
                     Dim YYY As New SqlCommand(sBitacora, cnxSMS)
                     YYY.Parameters.AddWithValue("@TELEFONO", sTelefono)
-                    YYY.Parameters.AddWithValue("@MENSAJE", sMensaje)
+                    YYY.Parameters.AddWithValue("@MENSAJE", If(sMensaje, ""))
                     cnxSMS.Open()
                     YYY.ExecuteNonQuery()
                     cnxSMS.Close()
@@ -129,8 +128,8 @@ Public Class AlroNix
             While rsConsult.Read
                 sTelefono = rsConsult("TELEFONO")
                 sMensaje = rsConsult("MENSAJE")
-                sMensaje = sMensaje.Replace(" ", "+")
-                sCadena = sUriCte & "auth=" & sToken & "&phone=" & sTelefono & "&msg=" & sMensaje & "&id=Avisos"
+                sMensaje = WebUtility.UrlEncode(sMensaje)
+                sCadena = sUriCte & "auth=" & sToken & "&phone=" & WebUtility.UrlEncode(sTelefono) & "&msg=" & sMensaje & "&id=Avisos"
                 sEstatus = Me.EnviarSMS(sCadena)
 
             End While

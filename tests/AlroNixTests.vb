@@ -51,7 +51,7 @@ Public Class AlroNixTests
 
     <Fact>
     Public Sub SendSMSSendsThroughTheGatewayOrSaysWhyNot()
-        Dim text = "hola " & Guid.NewGuid().ToString("N")
+        Dim text = "hola 1+1 & 50% " & Guid.NewGuid().ToString("N")
         Assert.Equal("0", Service.SendSMS("svcUser", Pass, "5550100123", text))
         Assert.Contains("Avisos" & vbTab & "5550100123" & vbTab & text, Sent())
         Assert.Equal("999", Service.SendSMS("svcUser", Pass, "55501001ab", text))
@@ -61,7 +61,7 @@ Public Class AlroNixTests
 
     <Fact>
     Public Sub LeeSMSsResendsTheStoredSmsOfAFolio()
-        Dim folio = Guid.NewGuid().ToString("N").Substring(0, 20), text = "reenvio " & folio
+        Dim folio = Guid.NewGuid().ToString("N").Substring(0, 20), text = "reenvio 1+1 & " & folio
         Assert.Equal("", Service.LeeSMSs(folio))
         Query("INSERT INTO SMS (FOLIO, TELEFONO, MENSAJE, ESTATUS) VALUES (@p0, @p1, @p2, 'CARGADO')", folio, "5550100123", text)
         Assert.Equal("0", Service.LeeSMSs(folio))
