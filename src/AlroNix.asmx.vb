@@ -51,7 +51,7 @@ Public Class AlroNix
         Dim sFecha As String
         Dim sDate As String
         sDate = Format(Now, "yyMMdd")
-        sFecha = sDate & Now.Hour & Now.Minute & Now.Second
+        sFecha = sDate & Format(Now, "HHmmssfffffff")
 
         sBitacora = "INSERT INTO ENCABEZADO (FOLIO,TIPO,ESTATUS) VALUES (" _
           & "'" & sFecha & "'" & "," _
@@ -196,7 +196,7 @@ Public Class AlroNix
         Dim sFecha As String
         Dim sDate As String
         sDate = Format(Now, "yyMMdd")
-        sFecha = sDate & Now.Hour & Now.Minute & Now.Second
+        sFecha = sDate & Format(Now, "HHmmssfffffff")
 
         Conexion = New SqlConnection(sConexion)
 
@@ -278,7 +278,7 @@ Public Class AlroNix
         Dim sFecha As String
         Dim sDate As String
         sDate = Format(Now, "yyMMdd")
-        sFecha = sDate & Now.Hour & Now.Minute & Now.Second
+        sFecha = sDate & Format(Now, "HHmmssfffffff")
 
         sBitacora = "INSERT INTO ENCABEZADO (FOLIO,TIPO,ESTATUS) VALUES (" _
           & "'" & sFecha & "'," _

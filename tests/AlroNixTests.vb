@@ -57,6 +57,7 @@ Public Class AlroNixTests
         Assert.Equal("999", Service.SendSMS("svcUser", Pass, "55501001ab", text))
         Assert.Equal("98 ", Service.SendSMS("svcUser", Pass, "555010012", text))
         Assert.Single(Sent(), Function(line) line.EndsWith(text))
+        Assert.Equal(2, Query("SELECT DISTINCT FOLIO FROM SMS WHERE MENSAJE = @p0", text).Count) ' each request its own folio, even within one second
     End Sub
 
     <Fact>
