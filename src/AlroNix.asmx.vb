@@ -313,7 +313,6 @@ Public Class AlroNix
                 YYY.ExecuteNonQuery()
                 cnxSMS.Close()
                 sEstatus = EnviarMail(sCorreo, sCorreoEnvio, sAsunto, sCuerpo)
-                sEstatus = "0"
             Catch ex As Exception
                 sEstatus = "98"
 
@@ -337,7 +336,7 @@ Public Class AlroNix
         Dim smtp As String = "smtp.hostinger.com"
 
         Dim correo As MailMessage = New MailMessage()
-        correo.From = New MailAddress(correoEmisor, NombreEmail, System.Text.Encoding.Unicode)
+        correo.From = New MailAddress(correoEmisor, NombreEmail, System.Text.Encoding.UTF8)
         correo.To.Add(sCorreoTSEL)
         correo.Subject = asunto
         correo.Body = mensaje
@@ -359,6 +358,9 @@ Public Class AlroNix
         Catch ex As Exception
             Return 95
 
+        Finally
+            correo.Dispose()
+            clienteSMTP.Dispose()
         End Try
 
     End Function
