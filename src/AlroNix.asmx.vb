@@ -81,6 +81,7 @@ Public Class AlroNix
                     cnxSMS.Close()
                 Catch ex As Exception
                     sReturn = "97"
+                    cnxSMS.Close()
                 End Try
             Else
                     sReturn = "98 "
@@ -88,6 +89,7 @@ Public Class AlroNix
 
         Catch ex As Exception
             sReturn = "97"
+            Conexion.Close()
         End Try
 
         If CDbl(sReturn) = 0 Then
@@ -214,6 +216,7 @@ Public Class AlroNix
 
         Catch ex As Exception
             iRes = "99"
+            Conexion.Close()
         End Try
         sTelefono = "5550100123"
         sMensaje = "Mensaje de prueba del servicio web"
@@ -234,6 +237,7 @@ Public Class AlroNix
                         cnxSMS.Close()
                     Catch ex As Exception
                         iRes = "98"
+                        cnxSMS.Close()
                     End Try
                 Else
                     iRes = "98"
@@ -294,6 +298,7 @@ Public Class AlroNix
 
         Catch ex As Exception
             sEstatus = "99"
+            Conexion.Close()
         End Try
 
         If sEstatus = "0" Then
@@ -315,6 +320,7 @@ Public Class AlroNix
                 sEstatus = EnviarMail(sCorreo, sCorreoEnvio, sAsunto, sCuerpo)
             Catch ex As Exception
                 sEstatus = "98"
+                cnxSMS.Close()
 
             End Try
 
