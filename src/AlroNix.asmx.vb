@@ -57,13 +57,13 @@ Public Class AlroNix
           & "'" & sFecha & "'" & "," _
           & "'" & "SMS" & "'" & "," _
           & "'" & "CARGADO" & "'" & ")"
-        Dim YY As New SqlCommand(sBitacora, Conexion)
+        Dim cmdEncabezado As New SqlCommand(sBitacora, Conexion)
         Try
 
             Conexion.Open()
-            YY.ExecuteNonQuery()
+            cmdEncabezado.ExecuteNonQuery()
             Conexion.Close()
-            YY = Nothing
+            cmdEncabezado = Nothing
             sReturn = "0"
             Dim cnxSMS As New SqlConnection(sConexion)
             If sTelefono.Length = 10 Then
@@ -73,11 +73,11 @@ Public Class AlroNix
                     & "@MENSAJE," _
                     & "'" & "CARGADO" & "'" & ")"
                 Try
-                    Dim YYY As New SqlCommand(sBitacora, cnxSMS)
-                    YYY.Parameters.AddWithValue("@TELEFONO", sTelefono)
-                    YYY.Parameters.AddWithValue("@MENSAJE", If(sMensaje, ""))
+                    Dim cmdSMS As New SqlCommand(sBitacora, cnxSMS)
+                    cmdSMS.Parameters.AddWithValue("@TELEFONO", sTelefono)
+                    cmdSMS.Parameters.AddWithValue("@MENSAJE", If(sMensaje, ""))
                     cnxSMS.Open()
-                    YYY.ExecuteNonQuery()
+                    cmdSMS.ExecuteNonQuery()
                     cnxSMS.Close()
                 Catch ex As Exception
                     sReturn = "97"
@@ -120,13 +120,13 @@ Public Class AlroNix
 
         sConsult = "Select * from SMS where FOLIO=@FOLIO"
 
-        Dim Y As New SqlCommand(sConsult, Conexion)
-        Y.Parameters.AddWithValue("@FOLIO", If(sFolio, ""))
+        Dim cmdConsult As New SqlCommand(sConsult, Conexion)
+        cmdConsult.Parameters.AddWithValue("@FOLIO", If(sFolio, ""))
         sEstatus = ""
         Try
 
             Conexion.Open()
-            rsConsult = Y.ExecuteReader
+            rsConsult = cmdConsult.ExecuteReader
             While rsConsult.Read
                 sTelefono = rsConsult("TELEFONO")
                 sMensaje = rsConsult("MENSAJE")
@@ -206,13 +206,13 @@ Public Class AlroNix
           & "'" & sFecha & "'," _
           & "'" & "SMS" & "'," _
           & "'" & "CARGADO" & "')"
-        Dim YY As New SqlCommand(sBitacora, Conexion)
+        Dim cmdEncabezado As New SqlCommand(sBitacora, Conexion)
         Try
 
             Conexion.Open()
-            YY.ExecuteNonQuery()
+            cmdEncabezado.ExecuteNonQuery()
             Conexion.Close()
-            YY = Nothing
+            cmdEncabezado = Nothing
 
         Catch ex As Exception
             iRes = "99"
@@ -231,9 +231,9 @@ Public Class AlroNix
                         & "'" & sMensaje & "','" & "CARGADO" & "')"
 
                     Try
-                        Dim YYY As New SqlCommand(sBitacora, cnxSMS)
+                        Dim cmdSMS As New SqlCommand(sBitacora, cnxSMS)
                         cnxSMS.Open()
-                        YYY.ExecuteNonQuery()
+                        cmdSMS.ExecuteNonQuery()
                         cnxSMS.Close()
                     Catch ex As Exception
                         iRes = "98"
@@ -288,13 +288,13 @@ Public Class AlroNix
           & "'" & sFecha & "'," _
           & "'" & "EMAIL" & "'," _
           & "'" & "CARGADO" & "')"
-        Dim YY As New SqlCommand(sBitacora, Conexion)
+        Dim cmdEncabezado As New SqlCommand(sBitacora, Conexion)
         Try
 
             Conexion.Open()
-            YY.ExecuteNonQuery()
+            cmdEncabezado.ExecuteNonQuery()
             Conexion.Close()
-            YY = Nothing
+            cmdEncabezado = Nothing
 
         Catch ex As Exception
             sEstatus = "99"
@@ -302,7 +302,7 @@ Public Class AlroNix
         End Try
 
         If sEstatus = "0" Then
-            Dim cnxSMS As New SqlConnection(sConexion)
+            Dim cnxEmail As New SqlConnection(sConexion)
             sBitacora = "INSERT INTO EMAIL (FOLIO, CORREO, SUBJECT, MENSAJE, ESTATUS) VALUES(" _
                         & "'" & sFecha & "'," _
                         & "@CORREO," _
@@ -310,17 +310,17 @@ Public Class AlroNix
                         & "@MENSAJE," _
                         & "'" & "CARGADO" & "'" & ")"
             Try
-                Dim YYY As New SqlCommand(sBitacora, cnxSMS)
-                YYY.Parameters.AddWithValue("@CORREO", If(sCorreo, ""))
-                YYY.Parameters.AddWithValue("@SUBJECT", If(sAsunto, ""))
-                YYY.Parameters.AddWithValue("@MENSAJE", If(sCuerpo, ""))
-                cnxSMS.Open()
-                YYY.ExecuteNonQuery()
-                cnxSMS.Close()
+                Dim cmdEmail As New SqlCommand(sBitacora, cnxEmail)
+                cmdEmail.Parameters.AddWithValue("@CORREO", If(sCorreo, ""))
+                cmdEmail.Parameters.AddWithValue("@SUBJECT", If(sAsunto, ""))
+                cmdEmail.Parameters.AddWithValue("@MENSAJE", If(sCuerpo, ""))
+                cnxEmail.Open()
+                cmdEmail.ExecuteNonQuery()
+                cnxEmail.Close()
                 sEstatus = EnviarMail(sCorreo, sCorreoEnvio, sAsunto, sCuerpo)
             Catch ex As Exception
                 sEstatus = "98"
-                cnxSMS.Close()
+                cnxEmail.Close()
 
             End Try
 
