@@ -26,10 +26,6 @@ Public Class AlroNix
         Dim Conexion As SqlConnection
         Dim sBitacora As String
 
-        Dim sEstatus As String = ""
-
-        sEstatus = "0"
-
         Conexion = New SqlConnection(sConexion)
 
         Dim sCadena As String = sUriCte & "auth=" & sToken & "&phone=" & WebUtility.UrlEncode(sTelefono) & "&msg=" & WebUtility.UrlEncode(sMensaje) & "&id=Avisos"
@@ -92,14 +88,11 @@ Public Class AlroNix
             Conexion.Close()
         End Try
 
-        If CDbl(sReturn) = 0 Then
+        If sReturn = "0" Then
 
-            sEstatus = EnviarSMS(sCadena)
-            sReturn = sEstatus
-            Return sReturn
+            Return EnviarSMS(sCadena)
 
         Else
-            sReturn = sReturn
             Return sReturn
         End If
 
@@ -122,7 +115,6 @@ Public Class AlroNix
 
         Dim cmdConsult As New SqlCommand(sConsult, Conexion)
         cmdConsult.Parameters.AddWithValue("@FOLIO", If(sFolio, ""))
-        sEstatus = ""
         Try
 
             Conexion.Open()
@@ -130,8 +122,7 @@ Public Class AlroNix
             While rsConsult.Read
                 sTelefono = rsConsult("TELEFONO")
                 sMensaje = rsConsult("MENSAJE")
-                sMensaje = WebUtility.UrlEncode(sMensaje)
-                sCadena = sUriCte & "auth=" & sToken & "&phone=" & WebUtility.UrlEncode(sTelefono) & "&msg=" & sMensaje & "&id=Avisos"
+                sCadena = sUriCte & "auth=" & sToken & "&phone=" & WebUtility.UrlEncode(sTelefono) & "&msg=" & WebUtility.UrlEncode(sMensaje) & "&id=Avisos"
                 sEstatus = Me.EnviarSMS(sCadena)
 
             End While
@@ -246,11 +237,7 @@ Public Class AlroNix
         End If
 
 
-        If CDbl(iRes) Then
-            Return iRes
-        Else
-            Return iRes
-            End If
+        Return iRes
 
     End Function
     <WebMethod()> _
