@@ -139,14 +139,12 @@ Public Class AlroNix
     Private Function EnviarSMS(ByVal sCadena As String) As String
 
         Dim cl As WebClient = New WebClient()
-        Dim ur As String = sCadena
 
 
         Try
-            Dim result As String = cl.DownloadString(ur)
+            Dim result As String = cl.DownloadString(sCadena)
 
-            Dim lines(20) As String
-            lines = Split(result, vbLf)
+            Dim lines As String() = Split(result, vbLf)
 
 
             If lines(19).Substring(lines(19).IndexOf(":") + 1).Trim <> "falso" Then
@@ -320,19 +318,15 @@ Public Class AlroNix
 
 
     Function EnviarMail(ByVal sDestinatario As String, ByVal sCorreoEnvio As String, ByVal sSubject As String, ByVal sMensaje As String) As String
-        Dim sCorreoTSEL = sDestinatario
         Dim correoEmisor As String = "avisos@mailer.example"
         Dim correoClave As String = System.Configuration.ConfigurationManager.AppSettings("SmtpPassword")
-        Dim NombreEmail As String = sCorreoEnvio
-        Dim asunto As String = sSubject
-        Dim mensaje As String = sMensaje
         Dim smtp As String = "smtp.hostinger.com"
 
         Dim correo As MailMessage = New MailMessage()
-        correo.From = New MailAddress(correoEmisor, NombreEmail, System.Text.Encoding.UTF8)
-        correo.To.Add(sCorreoTSEL)
-        correo.Subject = asunto
-        correo.Body = mensaje
+        correo.From = New MailAddress(correoEmisor, sCorreoEnvio, System.Text.Encoding.UTF8)
+        correo.To.Add(sDestinatario)
+        correo.Subject = sSubject
+        correo.Body = sMensaje
         correo.Priority = MailPriority.Normal
         Dim clienteSMTP As SmtpClient = New SmtpClient()
         Dim credenciales As NetworkCredential = New NetworkCredential(correoEmisor, correoClave)
