@@ -11,7 +11,7 @@ Public Class AlroNixTests
     ' Runs sql with @p0, @p1... on SmsGateway and gives each row's values joined by "|".
     Private Shared Function Query(sql As String, ParamArray values As String()) As List(Of String)
         Dim rows As New List(Of String)
-        Using db As New SqlConnection("Data Source=db.example;Initial Catalog=SmsGateway;User ID=sms_login"), command As New SqlCommand(sql, db)
+        Using db As New SqlConnection(Configuration.ConfigurationManager.ConnectionStrings("SmsGateway").ConnectionString), command As New SqlCommand(sql, db)
             For i = 0 To values.Length - 1
                 command.Parameters.AddWithValue("@p" & i, values(i))
             Next
